@@ -557,8 +557,6 @@ Public Class DirectoryEngine
                         , Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing _
                          , Type.Missing, Type.Missing, Type.Missing, Type.Missing _
                      , Type.Missing, Type.Missing, Type.Missing, Type.Missing)
-                    document.Quit()
-                    document = Nothing
                 End If
                 If Directory.Exists(DirFilePath) Then
                     FilesAndDir.CopyDirRecurse(DirFilePath, _
@@ -876,7 +874,7 @@ Public Class DirectoryEngine
             helpware.Dispose()
             helpware = Nothing
             RaiseEvent RecursionProcessed1("Running ProgramAfterBackHomeNext...", 0, 0, EventType.threadStart)
-            RunExternalProgram("ProgramAfterBackHomeNext")
+            RunExternalProgram("ProgramAfterBackHome")
             If title = "" Then
                 title = Path.GetFileNameWithoutExtension(projectPath)
             End If
