@@ -87,6 +87,7 @@ Public Class WordTests
                 While Not run.Has("Start of external programm")
                     Threading.Thread.Sleep(50)
                 End While
+                Threading.Thread.Sleep(500) ' the program has started by now
                 stopped = run.Engine.StopRecursion()
             End Sub)
         stopper.Start()

@@ -11,12 +11,10 @@ Namespace HelpSoft.HtmlHelp
         Private Const MarkEnd As String = "<!--/BackHomeNext-->"
         Private ReadOnly m_isInternalNavigation As Boolean
         Private ReadOnly m_project As OneClickHelp.Configuration.PropertyGrid
-        Private ReadOnly m_fileFolder As String
 
         Public Sub New(ByVal isInternalNavigation As Boolean, ByVal project As OneClickHelp.Configuration.PropertyGrid, ByVal fileFolder As String)
             m_isInternalNavigation = isInternalNavigation
             m_project = project
-            m_fileFolder = fileFolder
         End Sub
 
         ''' <summary>

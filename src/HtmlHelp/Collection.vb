@@ -5,14 +5,11 @@ Namespace HelpSoft.HtmlHelp
     Public Class Collection
         Public Shared Event RecursionProcessed1(ByVal message As String, ByVal countFiles As String, ByVal countFolders As Integer, ByVal type As Common.EventType)
         Private Const Master As String = "CollectionMaster"
-        Private ReadOnly m_folder, m_title, m_lang As String
-        Private ReadOnly m_project As OneClickHelp.Configuration.PropertyGrid
+        Private ReadOnly m_title, m_lang As String
 
         Public Sub New(ByVal folder As String, ByVal title As String, ByVal lang As String, ByVal project As OneClickHelp.Configuration.PropertyGrid)
-            m_folder = folder
             m_title = title
             m_lang = lang
-            m_project = project
         End Sub
 
         ''' <summary>Writes and compiles CollectionMaster.hhp, merging every other .chm of folder, with its contents and title page.</summary>

@@ -130,7 +130,7 @@ Namespace HelpSoft.HtmlHelp
             Return safe
         End Function
 
-        Friend Shared Function Quote(ByVal text As String) As String
+        Private Shared Function Quote(ByVal text As String) As String
             Return """" & text & """"
         End Function
 

@@ -9,13 +9,11 @@ Namespace HelpSoft.HtmlHelp
         ''' <summary>The problems of the last Split.</summary>
         Public Shared Bugs As String = ""
         Private ReadOnly m_projectPath, m_regexFile, m_fileFolder As String
-        Private ReadOnly m_project As OneClickHelp.Configuration.PropertyGrid
 
         Public Sub New(ByVal projectPath As String, ByVal regexFile As String, _
         ByVal project As OneClickHelp.Configuration.PropertyGrid, ByVal fileFolder As String)
             m_projectPath = projectPath
             m_regexFile = regexFile
-            m_project = project
             m_fileFolder = fileFolder
         End Sub
 
