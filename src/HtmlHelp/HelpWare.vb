@@ -46,9 +46,9 @@ Namespace HelpSoft.HtmlHelp
             End If
             Save(Path.Combine(m_projectPath, m_chmFileName & ".hhp"), ProjectText(m_chmFileName & ".chm", m_contentsFile, m_indexFile, _
                 If(m_startPages <> "", m_startPages, pages.FirstOrDefault()), m_title, m_lang, ProjectFiles(m_projectPath)))
-            Save(Path.Combine(m_projectPath, m_contentsFile), Sitemap(pages.Select(Function(p, i) Param("Name", titles(i)) & Param("Local", p))))
-            Save(Path.Combine(m_projectPath, m_indexFile), Sitemap(pages.Select(Function(p, i) Param("Name", titles(i)) & Param("Local", p)) _
-                .OrderBy(Function(e) e, StringComparer.CurrentCultureIgnoreCase)))
+            Dim entries As List(Of String) = pages.Select(Function(p, i) Param("Name", titles(i)) & Param("Local", p)).ToList()
+            Save(Path.Combine(m_projectPath, m_contentsFile), Sitemap(entries))
+            Save(Path.Combine(m_projectPath, m_indexFile), Sitemap(entries.OrderBy(Function(e) e, StringComparer.CurrentCultureIgnoreCase)))
             If chmHxs = 1 OrElse chmHxs = 2 Then
                 WriteHelp2(m_projectPath, m_chmFileName, m_title, m_lang, pages, titles)
                 CompileHxs(Path.Combine(m_projectPath, m_chmFileName & ".hxc"), m_projectPath)
