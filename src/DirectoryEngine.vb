@@ -139,6 +139,12 @@ Public Class DirectoryEngine
     End Sub
 
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
+        If Not AppConf Is Nothing Then AppConf = Nothing
+        If Not Projects Is Nothing Then Projects = Nothing
+        RemoveHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur1
+        RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
+        RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
+        RemoveHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur1
     End Sub
 #End Region
 
@@ -179,8 +185,6 @@ Public Class DirectoryEngine
             End While
             ClientThread.Join(200)
         Finally
-            If Not AppConf Is Nothing Then AppConf = Nothing
-            If Not Projects Is Nothing Then Projects = Nothing
             ' Word can still be open here when the worker was aborted. It is quit so that no
             ' hidden Word instance outlives the run.
             If Not document Is Nothing Then
@@ -277,6 +281,8 @@ Public Class DirectoryEngine
         Try
             RunDirectoryRecursion()
             PostProcessing()
+            If m_error <> "" Then Logger.Wrapper.ShowError(m_error, Constants.MessageType.Error, True, True, True)
+            m_error = String.Empty
         Catch ex As Exception
             Logger.Wrapper.ShowError("Error in DirectoryRecursion.StartRecursion)" & vbCrLf & _
                     "details : " & vbCrLf & m_error & vbCrLf & _
@@ -296,6 +302,9 @@ Public Class DirectoryEngine
         m_expressions = FilesAndDir.FileToArray(m_option1, vbCrLf, FilesAndDir.Codes.ANSI)
         Try
             Dim files() As String = New String() {}
+            ' The subfolders are listed before this folder's program runs, so that a folder the
+            ' program makes here (Dir2Chm's _css) is not walked too.
+            Dim subdirs() As String = New String() {}
             If File.Exists(m_folderPath) Then
                 ReDim files(0)
                 files(0) = m_folderPath
@@ -303,6 +312,7 @@ Public Class DirectoryEngine
                 m_recursion = False
             ElseIf Directory.Exists(m_folderPath) Then
                 files = Directory.GetFiles(m_folderPath)
+                subdirs = Directory.GetDirectories(m_folderPath)
             End If
             Dim i As Int16
             If Not files Is Nothing Then
@@ -324,7 +334,7 @@ Public Class DirectoryEngine
                                 Catch
                                     ff1 = False
                                 End Try
-                                Word2Html(m_folderPath, m_recursion, ff, ff1)
+                                Word2Html(files(i), m_recursion, ff, ff1)
                             ' Several tab and caption names select the same program. With a
                             ' file target the file path itself is used; with a folder target
                             ' the current file is used. CByte throws for text that is not a
@@ -354,6 +364,7 @@ Public Class DirectoryEngine
             Select Case m_programName
                 Case "NextPrev", "tpNextPrevious", "{Навигация}"
                     Dim s As New HelpSoft.HtmlHelp.BackHomeNext(False, Projects, Projects.FileFolder)
+                    RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
                     AddHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
                     s.BackHomeNextMain(m_folderPath, m_option3, m_option5, m_filter)
                 ' The collection is built once for the start folder. Exit Sub ends the run
@@ -361,6 +372,7 @@ Public Class DirectoryEngine
                 Case "CreateChmCollection", "tpCollection", "{Коллекция}", "{tpCollection}", "{Collection}"
                     Dim chmCollection As New HelpSoft.HtmlHelp.Collection(m_option1, m_option4, m_option9, Projects)
                     'Collection Help.
+                    RemoveHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur1
                     AddHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur1
                     chmCollection.CreateChmCollection(m_option1)
                     If CBool(m_option2) Then
@@ -379,6 +391,7 @@ Public Class DirectoryEngine
                         m_option3, CByte(m_option7), m_option10, CBool(m_option2), "", False)
                 Case "ChmDecompile", "tpDeCompilation", "{Декомпиляция}", "{tpDeCompilation}", "{Decompilation}"
                     Dim help As New HelpSoft.HtmlHelp.HelpWare
+                    RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
                     AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
                     Dim Ext As String
                     Ext = Path.GetExtension(m_folderPath)
@@ -397,6 +410,7 @@ Public Class DirectoryEngine
                     End Select
                 Case "Chm2Word", "tpChm2Word", "{tpChm2Word}", "{Chm2Word}"
                     Dim help As New HelpSoft.HtmlHelp.HelpWare
+                    RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
                     AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
                     Dim Ext As String
                     Ext = Path.GetExtension(m_folderPath).ToLower
@@ -422,7 +436,6 @@ Public Class DirectoryEngine
             End If
             If Not m_recursion Then Exit Try
             If Not Directory.Exists(m_folderPath) Then Exit Try
-            Dim subdirs() As String = Directory.GetDirectories(m_folderPath)
 
             For Each subdir As String In subdirs
                 ' m_folderPath is overwritten for each subfolder and not restored. After the
@@ -693,6 +706,7 @@ Public Class DirectoryEngine
             RaiseEvent RecursionProcessed1("Running Html2Htmls...", 0, 0, EventType.threadStart)
             ' Regex.lst is read from the application base directory.
             With New HelpSoft.HtmlHelp.WordHtmlToHtmls(projectPath, Common.applDomain.BaseDirectory & "\Regex.lst", Projects, Projects.FileFolder)
+                RemoveHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur1
                 AddHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur1
                 .Split(htmlFileName, numberHeaders, folderName)
                 RaiseEvent RecursionProcessed1("    Html2Htmls: " & Now.ToLongTimeString & " " & _
@@ -867,6 +881,7 @@ Public Class DirectoryEngine
             Shell.Utils.KillProcess("hh", title, 2000, True)
             Dim helpware As New HelpSoft.HtmlHelp.BackHomeNext(isInternalNavigation, Projects, Projects.FileFolder)
 
+            RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
             AddHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
 
             helpware.BackHomeNextMain(projectPath, cssPath, folderName, filter)
@@ -885,6 +900,7 @@ Public Class DirectoryEngine
             Dim help As New HelpSoft.HtmlHelp.HelpWare(projectPath, chmFileName, "", "", _
                                                         title, lang, filter, Projects.startPages, Projects)
 
+            RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
             AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
 
             If m_programName = "Dir2Chm" Then

@@ -8,8 +8,9 @@ Public Class HelpTests
         Dim css As String = Path.Combine(folder, "css")
         Directory.CreateDirectory(css)
         File.WriteAllText(Path.Combine(css, "_style.css"), "p {}")
+        Dim run As New EngineRun(folder, "*.htm", ProjectFile(folder))
         For i As Integer = 1 To 2
-            Call New EngineRun(folder, "*.htm", ProjectFile(folder)).Start("NextPrev", "", "", css)
+            run.Start("NextPrev", "", "", css) ' the same engine runs twice
         Next
         Dim a As String = File.ReadAllText(Path.Combine(folder, "a.htm"))
         Dim b As String = File.ReadAllText(Path.Combine(folder, "b.htm"))
@@ -27,9 +28,10 @@ Public Class HelpTests
         Dim folder As String = NewFolder()
         Dim help As String = Path.Combine(folder, "Help")
         WritePages(help, "b", "a")
+        WritePages(Path.Combine(help, "part"), "c")
         Dim ran As String = Path.Combine(folder, "ran.txt")
         Dim after As String = Script(Path.Combine(folder, "after.sh"), "touch """ & ran & """")
-        Dim run As EngineRun = New EngineRun(help, "", ProjectFile(folder, Sub(p) p.ProgramAfterBackHome = after)) _
+        Dim run As EngineRun = New EngineRun(help, "", ProjectFile(folder, Sub(p) p.ProgramAfterBackHome = after), True) _
             .Start("Dir2Chm", "", "False", "", "My help", "", "", "0", "", "1033", "*.htm")
         Assert.Contains("Default topic=a.htm", File.ReadAllText(Path.Combine(help, "Help.hhp")))
         Dim contents As String = File.ReadAllText(Path.Combine(help, "Help.hhc"))
@@ -37,6 +39,8 @@ Public Class HelpTests
         Assert.Contains("""Local"" value=""b.htm""", File.ReadAllText(Path.Combine(help, "Help.hhk")))
         Assert.Subset(New HashSet(Of String)(Entries(Path.Combine(help, "Help.chm"))), New HashSet(Of String)({"a.htm", "b.htm", "Help.hhc"}))
         Assert.True(File.Exists(ran), "ProgramAfterBackHome did not run")
+        Assert.True(File.Exists(Path.Combine(help, "part", "part.chm")))
+        Assert.False(Directory.Exists(Path.Combine(help, "_css", "_css")), "the walk went into the folder that the job made")
         Assert.True(run.Has("eventOk"), String.Join(vbLf, run.Events))
     End Sub
 
@@ -51,6 +55,12 @@ Public Class HelpTests
         Assert.Contains("<a href=""a.htm"">Page a</a>", File.ReadAllText(Path.Combine(help, "index.html")))
         Assert.Contains("a.htm", Entries(Path.Combine(help, "My_help.chm")))
         Assert.Contains("a.htm", Entries(Path.Combine(help, "My_help.hxs")))
+
+        ' Run on the calling thread, the job's failure (the folder is gone) is reported too.
+        Dim errors As Integer = BorlasRetail.Common.Logger.FixIt.countError
+        Call New EngineRun(Path.Combine(folder, "My help"), "", ProjectFile(folder)).Engine _
+            .StartRecursionNoThread("Dir2Chm", "", "False", "", "", "", "", "2", "", "1033", "*.htm", "", False)
+        Assert.Equal(errors + 1, BorlasRetail.Common.Logger.FixIt.countError)
     End Sub
 
     <Fact>

@@ -16,8 +16,8 @@ Friend Class EngineRun
                                   End Sub)
     End Sub
 
-    Public Sub New(ByVal path As String, ByVal filter As String, ByVal projectFile As String)
-        Engine = New DirectoryEngine(path, filter, filter <> "", False, projectFile)
+    Public Sub New(ByVal path As String, ByVal filter As String, ByVal projectFile As String, Optional ByVal recursion As Boolean = False)
+        Engine = New DirectoryEngine(path, filter, filter <> "", recursion, projectFile)
         Engine.Strings = New StringsEn
     End Sub
 
