@@ -17,7 +17,7 @@ Public Class DirectoryEngine
     End Enum
     ''' <summary>
     ''' The values come in ranges: file and folder, results from 10, thread from 100, license
-    ''' from 200, Word start at 500. EventOccur1 passes another enum's value into this type, so
+    ''' from 200, Word start at 500. EventOccur passes another enum's value into this type, so
     ''' conversion is by number. Changing a value changes how forwarded events are read.
     ''' </summary>
     Enum EventType
@@ -62,7 +62,7 @@ Public Class DirectoryEngine
     Private isLastFile As Boolean = False
     Private lastFile As String
     ' Object reference to the Microsoft Word.Application object.
-    Private document As Microsoft.Office.Interop.Word.Application
+    Private wordApp As Microsoft.Office.Interop.Word.Application
     ''' <summary>
     ''' Holds the running external program so that StopRecursion can kill it.
     ''' </summary>
@@ -130,7 +130,7 @@ Public Class DirectoryEngine
 #Region "Events"
     ''' <summary>
     ''' The event is Shared. A subscriber receives events from every engine instance and from
-    ''' the library classes forwarded through EventOccur1.
+    ''' the library classes forwarded through EventOccur.
     ''' </summary>
     Public Shared Event RecursionProcessed1(ByVal sourceName As String, ByVal countFiles As String, ByVal countFolders As Integer, ByVal type As EventType)
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -141,10 +141,10 @@ Public Class DirectoryEngine
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not AppConf Is Nothing Then AppConf = Nothing
         If Not Projects Is Nothing Then Projects = Nothing
-        RemoveHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur1
-        RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
-        RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
-        RemoveHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur1
+        RemoveHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur
+        RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur
+        RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur
+        RemoveHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur
     End Sub
 #End Region
 
@@ -187,9 +187,9 @@ Public Class DirectoryEngine
         Finally
             ' Word can still be open here when the worker was aborted. It is quit so that no
             ' hidden Word instance outlives the run.
-            If Not document Is Nothing Then
-                document.Quit()
-                document = Nothing
+            If Not wordApp Is Nothing Then
+                wordApp.Quit()
+                wordApp = Nothing
             End If
             If Not process Is Nothing Then process = Nothing
             If m_error <> "" Then
@@ -319,22 +319,22 @@ Public Class DirectoryEngine
                 For i = 0 To files.GetUpperBound(0)
                     If FilesAndDir.AcceptFile(files(i), m_filter, m_filterOnOff, " ") Then
                         fileName = files(i)
-                        Dim ff As Boolean
-                        Dim ff1 As Boolean
+                        Dim isCreateD2hFolder As Boolean
+                        Dim isReplaceByLatName As Boolean
                         Select Case m_programName
                             ' Text that does not convert to Boolean is read as False.
                             Case "Word2Html"
                                 Try
-                                    ff = CBool(m_option1)
+                                    isCreateD2hFolder = CBool(m_option1)
                                 Catch
-                                    ff = False
+                                    isCreateD2hFolder = False
                                 End Try
                                 Try
-                                    ff1 = CBool(m_option2)
+                                    isReplaceByLatName = CBool(m_option2)
                                 Catch
-                                    ff1 = False
+                                    isReplaceByLatName = False
                                 End Try
-                                Word2Html(files(i), m_recursion, ff, ff1)
+                                Word2Html(files(i), m_recursion, isCreateD2hFolder, isReplaceByLatName)
                             ' Several tab and caption names select the same program. With a
                             ' file target the file path itself is used; with a folder target
                             ' the current file is used. CByte throws for text that is not a
@@ -363,17 +363,17 @@ Public Class DirectoryEngine
             ' been handled.
             Select Case m_programName
                 Case "NextPrev", "tpNextPrevious", "{Навигация}"
-                    Dim s As New HelpSoft.HtmlHelp.BackHomeNext(False, Projects, Projects.FileFolder)
-                    RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
-                    AddHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
-                    s.BackHomeNextMain(m_folderPath, m_option3, m_option5, m_filter)
+                    Dim navigation As New HelpSoft.HtmlHelp.BackHomeNext(False, Projects, Projects.FileFolder)
+                    RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur
+                    AddHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur
+                    navigation.BackHomeNextMain(m_folderPath, m_option3, m_option5, m_filter)
                 ' The collection is built once for the start folder. Exit Sub ends the run
                 ' here, so subfolders are never visited.
                 Case "CreateChmCollection", "tpCollection", "{Коллекция}", "{tpCollection}", "{Collection}"
                     Dim chmCollection As New HelpSoft.HtmlHelp.Collection(m_option1, m_option4, m_option9, Projects)
                     'Collection Help.
-                    RemoveHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur1
-                    AddHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur1
+                    RemoveHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur
+                    AddHandler HelpSoft.HtmlHelp.Collection.RecursionProcessed1, AddressOf EventOccur
                     chmCollection.CreateChmCollection(m_option1)
                     If CBool(m_option2) Then
                         'kill all hh.exe processes
@@ -391,8 +391,8 @@ Public Class DirectoryEngine
                         m_option3, CByte(m_option7), m_option10, CBool(m_option2), "", False)
                 Case "ChmDecompile", "tpDeCompilation", "{Декомпиляция}", "{tpDeCompilation}", "{Decompilation}"
                     Dim help As New HelpSoft.HtmlHelp.HelpWare
-                    RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
-                    AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
+                    RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur
+                    AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur
                     Dim Ext As String
                     Ext = Path.GetExtension(m_folderPath)
                     Select Case Ext.ToLower
@@ -410,8 +410,8 @@ Public Class DirectoryEngine
                     End Select
                 Case "Chm2Word", "tpChm2Word", "{tpChm2Word}", "{Chm2Word}"
                     Dim help As New HelpSoft.HtmlHelp.HelpWare
-                    RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
-                    AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
+                    RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur
+                    AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur
                     Dim Ext As String
                     Ext = Path.GetExtension(m_folderPath).ToLower
                     Dim fileDoc As String
@@ -455,7 +455,7 @@ Public Class DirectoryEngine
     End Sub
 #End Region
 
-#Region "Run External Program"
+#Region "StartProgram"
     ''' <summary>
     ''' Only an existing path ending in ".exe" is started, and the compare is case-sensitive.
     ''' </summary>
@@ -492,8 +492,8 @@ Public Class DirectoryEngine
         End If
         Dim i As Int16
         Try
-            document = New Microsoft.Office.Interop.Word.Application()
-            document.Visible = False
+            wordApp = New Microsoft.Office.Interop.Word.Application()
+            wordApp.Visible = False
             RaiseEvent RecursionProcessed1("Running ProgramBeforeWord2Html...", 0, 0, EventType.eventStartWordApplication)
 
         Catch ex As Exception
@@ -511,7 +511,7 @@ Public Class DirectoryEngine
                     StopRecursion()
                     Return Nothing
                 End If
-                document.Documents.Open(fileList(i), [ReadOnly]:=True)
+                wordApp.Documents.Open(fileList(i), [ReadOnly]:=True)
                 ' The output sits beside the source with the .htm extension, for example
                 ' "Guide.docx" becomes "Guide.htm". It is optionally transliterated by
                 ' RusToLat.
@@ -547,7 +547,7 @@ Public Class DirectoryEngine
                 End If
                 Dim ddd As String = wordFileName.ToString
                 'wdFormatHTML = 8
-                document.ActiveDocument.SaveAs(ddd, 8 _
+                wordApp.ActiveDocument.SaveAs(ddd, 8 _
                  , False, "", True, "", False _
                      , False, False, False, False)
 
@@ -561,11 +561,11 @@ Public Class DirectoryEngine
                 If Directory.Exists(DirFilePath) Then
                     FilesAndDir.DeleteDir(DirFilePath, True)
                 End If
-                If Not document Is Nothing Then
+                If Not wordApp Is Nothing Then
                     ' The second save writes filtered HTML over the same .htm file. The
                     ' supporting files from the first save have already been copied to the
                     ' _tmp_css folder.
-                    document.ActiveDocument.SaveAs(wordFileName.ToString, _
+                    wordApp.ActiveDocument.SaveAs(wordFileName.ToString, _
                         wdFormatFilteredHTML _
                         , Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing _
                          , Type.Missing, Type.Missing, Type.Missing, Type.Missing _
@@ -594,15 +594,15 @@ Public Class DirectoryEngine
 
         Finally
             ' Word is quit on every exit path, including errors and the early returns.
-            If Not document Is Nothing Then
-                document.Quit()
-                document = Nothing
+            If Not wordApp Is Nothing Then
+                wordApp.Quit()
+                wordApp = Nothing
             End If
         End Try
     End Function
 #End Region
 
-#Region "Word2Html"
+#Region "HtmlNoWord"
     ''' <summary>
     ''' The HTML file is returned unchanged. Only the unlicensed size check and the project
     ''' folder are handled here.
@@ -706,8 +706,8 @@ Public Class DirectoryEngine
             RaiseEvent RecursionProcessed1("Running Html2Htmls...", 0, 0, EventType.threadStart)
             ' Regex.lst is read from the application base directory.
             With New HelpSoft.HtmlHelp.WordHtmlToHtmls(projectPath, Common.applDomain.BaseDirectory & "\Regex.lst", Projects, Projects.FileFolder)
-                RemoveHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur1
-                AddHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur1
+                RemoveHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur
+                AddHandler HelpSoft.HtmlHelp.WordHtmlToHtmls.RecursionProcessed1, AddressOf EventOccur
                 .Split(htmlFileName, numberHeaders, folderName)
                 RaiseEvent RecursionProcessed1("    Html2Htmls: " & Now.ToLongTimeString & " " & _
                     "мс." & Now.Millisecond & " завершилась", 0, 0, EventType.eventInfo)
@@ -718,21 +718,21 @@ Public Class DirectoryEngine
             RunExternalProgram("ProgramAfterHtml2Htmls")
 
             'Копируем картинки из заголовка
-            Dim m_searchPattern() As String
+            Dim headerRefs() As String
             ' The header images are taken from the _tmp_css copy. This must run before that
             ' folder is deleted a few lines below. Only .jpg, .gif and .png references are
             ' copied, and the compare is case-sensitive.
-            m_searchPattern = BorlasRetail.Common.Text.HtmlHelper.GetRefFromHtml(projectPath & "_tmp_css\header.htm", _
+            headerRefs = BorlasRetail.Common.Text.HtmlHelper.GetRefFromHtml(projectPath & "_tmp_css\header.htm", _
                                 BorlasRetail.Common.Text.HtmlHelper.HrefType.attribute, _
                                 "background-image:\surl\('(.*?)'\)|\s(src|background)\s*=\s*(.*?(\n|""\s|'\s|>|\sheight=|\swidth=|\sstyle=|sborder=))|\s(href)\s*=\s*(.*?(\#|"".*?""|""\s|'\s|>|\sh|\sw))")
             Dim ii As Int32
-            For ii = 0 To m_searchPattern.Length - 1
-                If (Path.GetExtension(m_searchPattern(ii)) = ".jpg") OrElse _
-                    (Path.GetExtension(m_searchPattern(ii)) = ".gif") OrElse _
-                    (Path.GetExtension(m_searchPattern(ii)) = ".png") Then
+            For ii = 0 To headerRefs.Length - 1
+                If (Path.GetExtension(headerRefs(ii)) = ".jpg") OrElse _
+                    (Path.GetExtension(headerRefs(ii)) = ".gif") OrElse _
+                    (Path.GetExtension(headerRefs(ii)) = ".png") Then
                     FilesAndDir.CopyFile(projectPath & "_tmp_css\" _
-                    & Path.GetFileName(m_searchPattern(ii)), projectPath & "\_css\" _
-                     & Path.GetFileName(m_searchPattern(ii)), False)
+                    & Path.GetFileName(headerRefs(ii)), projectPath & "\_css\" _
+                     & Path.GetFileName(headerRefs(ii)), False)
                 End If
             Next
             FilesAndDir.CopyFile(projectPath & "_tmp_css\header.htm", projectPath & "\_css\header.htm", False)
@@ -881,8 +881,8 @@ Public Class DirectoryEngine
             Shell.Utils.KillProcess("hh", title, 2000, True)
             Dim helpware As New HelpSoft.HtmlHelp.BackHomeNext(isInternalNavigation, Projects, Projects.FileFolder)
 
-            RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
-            AddHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur1
+            RemoveHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur
+            AddHandler HelpSoft.HtmlHelp.BackHomeNext.RecursionProcessed1, AddressOf EventOccur
 
             helpware.BackHomeNextMain(projectPath, cssPath, folderName, filter)
             RaiseEvent RecursionProcessed1("NextPrev: " & Now.ToLongTimeString & " ms." & Now.Millisecond & " finished", 0, 0, EventType.eventInfo)
@@ -900,8 +900,8 @@ Public Class DirectoryEngine
             Dim help As New HelpSoft.HtmlHelp.HelpWare(projectPath, chmFileName, "", "", _
                                                         title, lang, filter, Projects.startPages, Projects)
 
-            RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
-            AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur1
+            RemoveHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur
+            AddHandler HelpSoft.HtmlHelp.HelpWare.RecursionProcessed1, AddressOf EventOccur
 
             If m_programName = "Dir2Chm" Then
                 FilesAndDir.FileDelete(HelpSoft.HtmlHelp.Common.m_projectPath & "\_FolderName.txt", "")
@@ -963,7 +963,7 @@ Public Class DirectoryEngine
     ''' Forwards events from the library classes. The type is converted to EventType by its
     ''' numeric value.
     ''' </summary>
-    Private Sub EventOccur1(ByVal message As String, ByVal countFiles As String, ByVal countFolders As Integer, ByVal type As HelpSoft.HtmlHelp.Common.EventType)
+    Private Sub EventOccur(ByVal message As String, ByVal countFiles As String, ByVal countFolders As Integer, ByVal type As HelpSoft.HtmlHelp.Common.EventType)
         RaiseEvent RecursionProcessed1(message, countFiles, countFolders, type)
     End Sub
 End Class
