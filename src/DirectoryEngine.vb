@@ -208,14 +208,10 @@ Public Class DirectoryEngine
                 EventType.threadStop)
                 RaiseEvent RecursionProcessed1("", 0, 0, EventType.threadStop)
             Else
-                Dim s As New StringBuilder
-                Dim tt As Date
-                Dim t As TimeSpan = New TimeSpan
-                tt = Now
                 ' The elapsed time is not zero-padded, and zero hours or minutes are dropped.
                 ' For example, 1 h 2 min 5 s gives "1:2:5", and 65 s gives "1:5", each
                 ' followed by Strings.secounds.
-                t = tt.Subtract(dtNow)
+                Dim t As TimeSpan = Now.Subtract(dtNow)
                 Dim h As String
                 If t.Hours = 0 Then
                     h = ""
@@ -502,7 +498,7 @@ Public Class DirectoryEngine
             & vbCrLf & ex.Message)
         End Try
         Try
-            For i = 0 To CType(fileList.Count - 1, Int16)
+            For i = 0 To fileList.Count - 1
                 ' 524288 bytes is 512 KB. This is the largest document accepted while the
                 ' engine is not licensed.
                 If (FilesAndDir.GetFileSize(fileList(i)) > 524288) AndAlso (Not m_isLicensed) Then
@@ -545,9 +541,7 @@ Public Class DirectoryEngine
                         Throw New Exception(Errors.Word2Html_1)
                     End If
                 End If
-                Dim ddd As String = wordFileName.ToString
-                'wdFormatHTML = 8
-                wordApp.ActiveDocument.SaveAs(ddd, 8 _
+                wordApp.ActiveDocument.SaveAs(wordFileName, wdFormatHTML _
                  , False, "", True, "", False _
                      , False, False, False, False)
 
@@ -556,7 +550,7 @@ Public Class DirectoryEngine
                     ' The copy therefore goes to a sibling folder, not a subfolder:
                     ' "C:\Docs\AAndB_Word2Help" gives "C:\Docs\AAndB_Word2Help_tmp_css".
                     FilesAndDir.CopyDirRecurse(DirFilePath, _
-                     projectPath.Trim(CChar("\")) & "_tmp_css", ".*", True)
+                     projectPath.Trim("\"c) & "_tmp_css", ".*", True)
                 End If
                 If Directory.Exists(DirFilePath) Then
                     FilesAndDir.DeleteDir(DirFilePath, True)
@@ -565,7 +559,7 @@ Public Class DirectoryEngine
                     ' The second save writes filtered HTML over the same .htm file. The
                     ' supporting files from the first save have already been copied to the
                     ' _tmp_css folder.
-                    wordApp.ActiveDocument.SaveAs(wordFileName.ToString, _
+                    wordApp.ActiveDocument.SaveAs(wordFileName, _
                         wdFormatFilteredHTML _
                         , Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing _
                          , Type.Missing, Type.Missing, Type.Missing, Type.Missing _
@@ -573,13 +567,13 @@ Public Class DirectoryEngine
                 End If
                 If Directory.Exists(DirFilePath) Then
                     FilesAndDir.CopyDirRecurse(DirFilePath, _
-                     projectPath.Trim(CChar("\")) & "_tmp_css", ".*", True)
+                     projectPath.Trim("\"c) & "_tmp_css", ".*", True)
                 End If
                 DirFilePath = Path.GetDirectoryName(wordFileName) & _
                     "\" & Path.GetFileNameWithoutExtension(wordFileName) & ".files"
                 If Directory.Exists(DirFilePath) Then
                     FilesAndDir.CopyDirRecurse(DirFilePath, _
-                     projectPath.Trim(CChar("\")) & "_tmp_css", ".*", True)
+                     projectPath.Trim("\"c) & "_tmp_css", ".*", True)
                 End If
                 If (FilesAndDir.GetFileSize(fileList(i)) > 524288) AndAlso (Not m_isLicensed) Then
                     m_error = Strings.WordOpened1
