@@ -2,7 +2,6 @@ Imports BorlasRetail.Common
 Imports BorlasRetail.Common.IO
 Imports System.IO
 Imports System.Threading
-Imports System.Text
 
 ''' <summary>
 ''' Walks a file or folder and runs one conversion program, chosen by name, on its files and
